@@ -36,7 +36,7 @@ Public Class main
     Public Sub init()
 
         Me.Label6.Text = currentPath
-        Dim sizeOfCache As Integer = 0
+        Dim sizeOfCache As Long = 0
         Dim cachedFile As System.IO.FileInfo
 
         ' GetValue returns Nothing both when the key is missing and when the value is missing, so
@@ -81,8 +81,6 @@ Public Class main
             "*.cache")
 
             cachedFile = My.Computer.FileSystem.GetFileInfo(foundFile)
-            ' An Integer holds at most 2,147,483,647, so cache files totalling more than that
-            ' raise OverflowException here.
             sizeOfCache += cachedFile.Length
         Next
         For Each foundFile As String In My.Computer.FileSystem.GetFiles(
