@@ -3,8 +3,9 @@
 Module poseidon
 
     Sub Main(args As String())
-        Dim window As New System.Windows.Forms.Form With {.Text = "poseidon " & String.Join(" ", args)}
-        window.Controls.Add(New System.Windows.Forms.Label With {.Text = String.Join(" ", args), .AutoSize = True})
+        Dim file As String = String.Join(" ", args)
+        Dim window As New System.Windows.Forms.Form With {.Text = "poseidon " & file}
+        window.Controls.Add(New System.Windows.Forms.Label With {.Text = file, .AutoSize = True})
         System.Windows.Forms.Application.Run(window)
     End Sub
 End Module

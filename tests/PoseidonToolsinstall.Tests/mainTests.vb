@@ -68,8 +68,9 @@ Public Class mainTests
 
     <Fact>
     Public Sub Start_ShowsRegistryStateAndCache()
-        Registry.CurrentUser.CreateSubKey(appKey).SetValue("path", tools)
-        Registry.CurrentUser.CreateSubKey(appKey).SetValue("version", version)
+        Dim app = Registry.CurrentUser.CreateSubKey(appKey)
+        app.SetValue("path", tools)
+        app.SetValue("version", version)
         Registry.ClassesRoot.CreateSubKey(".sqf").SetValue("", linked)
         Registry.ClassesRoot.CreateSubKey(".cpp").SetValue("", "cppfile")
         WriteFile("a.cache", 1536)
