@@ -205,18 +205,22 @@ Public Class main
     End Sub
     ''' <summary>
     ''' DarkGreen, set by checkAssoc, marks an extension that was linked when init last ran; only
-    ''' those are removed when unchecked.
+    ''' those are unlinked when unchecked.
     ''' </summary>
     Private Sub assocFileType(ByVal fileType)
 
         Me.stateDisp.Text = "check " + fileType.text()
 
         If fileType.checkState() = 1 Then
-            My.Computer.Registry.ClassesRoot.CreateSubKey(fileType.Text).SetValue("", "BIStudio Script", Microsoft.Win32.RegistryValueKind.String)
+            Using extensionKey = My.Computer.Registry.ClassesRoot.CreateSubKey(fileType.Text)
+                extensionKey.SetValue("", "BIStudio Script", Microsoft.Win32.RegistryValueKind.String)
+            End Using
         ElseIf CType(fileType.ForeColor(), System.Drawing.Color) = System.Drawing.Color.DarkGreen Then
-            ' This removes the whole extension key, not just its default value; False means a
-            ' missing key raises no error.
-            My.Computer.Registry.ClassesRoot.DeleteSubKeyTree(fileType.Text, False)
+            ' This removes only the default value and keeps the rest of the extension key, such as
+            ' its content type; a missing key or value raises no error.
+            Using extensionKey = My.Computer.Registry.ClassesRoot.OpenSubKey(fileType.Text, True)
+                extensionKey?.DeleteValue("", False)
+            End Using
         End If
         ' Eleven calls add 22, taking the bar from 10 to 32.
         ProgressBar1.Value = ProgressBar1.Value + 2
@@ -237,13 +241,17 @@ Public Class main
         Next
         Me.ProgressBar1.Value = 10
 
-        If My.Computer.Registry.ClassesRoot.OpenSubKey("Arma File", True) IsNot Nothing Then
-            My.Computer.Registry.ClassesRoot.DeleteSubKeyTree("Arma File")
-        End If
-        ' The open command must exist before the extensions point to it. With the folder C:\Tools
-        ' it reads C:\Tools\poseidon.exe "%l" and a trailing space.
-        My.Computer.Registry.ClassesRoot.CreateSubKey("BIStudio Script\shell\open\command").SetValue(
-            "", poseidonExePath + " ""%l"" ", Microsoft.Win32.RegistryValueKind.String)
+        Using armaFile = My.Computer.Registry.ClassesRoot.OpenSubKey("Arma File", True)
+            If armaFile IsNot Nothing Then
+                My.Computer.Registry.ClassesRoot.DeleteSubKeyTree("Arma File")
+            End If
+        End Using
+        ' The open command must exist before the extensions point to it. With the folder
+        ' C:\Program Files\Tools it reads "C:\Program Files\Tools\poseidon.exe" "%l" and a trailing space.
+        Using openCommand = My.Computer.Registry.ClassesRoot.CreateSubKey("BIStudio Script\shell\open\command")
+            openCommand.SetValue(
+            "", """" + poseidonExePath + """ ""%l"" ", Microsoft.Win32.RegistryValueKind.String)
+        End Using
 
         assocFileType(sqf)
         assocFileType(sqm)
@@ -257,7 +265,7 @@ Public Class main
         assocFileType(rpt)
         assocFileType(bio2s)
 
-        My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Bohemia Interactive\Poseidon Tools", Microsoft.Win32.RegistryKeyPermissionCheck.Default)
+        My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Bohemia Interactive\Poseidon Tools", Microsoft.Win32.RegistryKeyPermissionCheck.Default).Close()
         Me.ProgressBar1.Value = Me.ProgressBar1.Value + 10
         ' data version current version
         My.Computer.Registry.SetValue(

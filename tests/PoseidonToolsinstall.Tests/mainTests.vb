@@ -9,7 +9,7 @@ Public Class mainTests
     Shared ReadOnly extensions As String() = {".sqm", ".sqf", ".sqs", ".ext", ".cpp", ".hpp", ".h", ".cfg", ".xml", ".rpt", ".bio2s"}
 
     ReadOnly startDir As String = Directory.GetCurrentDirectory
-    ReadOnly tools As String = Path.Combine(Path.GetTempPath, Path.GetRandomFileName)
+    ReadOnly tools As String = Path.Combine(Path.GetTempPath, "tools " & Path.GetRandomFileName)
     ReadOnly answers As New Dictionary(Of String, DialogResult) From {
         {"Terminate?", DialogResult.Yes}, {"INSTALLATION DONE OR UPDATED", DialogResult.No}}
     ReadOnly boxes As New List(Of String)
@@ -135,7 +135,7 @@ Public Class mainTests
 
             Assert.Equal(linked, ClassValue(".sqm"))
             Assert.Null(Registry.ClassesRoot.OpenSubKey("Arma File"))
-            Assert.Equal(tools & "\poseidon.exe ""%l"" ", ClassValue(linked & "\shell\open\command"))
+            Assert.Equal("""" & tools & "\poseidon.exe"" ""%l"" ", ClassValue(linked & "\shell\open\command"))
             Dim app = Registry.CurrentUser.OpenSubKey(appKey)
             Assert.Equal({version, tools, "poseidon.exe"}, {app.GetValue("version"), app.GetValue("path"), app.GetValue("gui")})
             Assert.Empty(Directory.GetFiles(tools, "*.cache", SearchOption.AllDirectories).Concat(Directory.GetFiles(tools, "*.pyc", SearchOption.AllDirectories)))
@@ -151,7 +151,10 @@ Public Class mainTests
 
     <Fact>
     Public Sub Install_UnlinksOnlyLinkedAndEndsRunningPoseidon()
-        Registry.ClassesRoot.CreateSubKey(".sqf").SetValue("", linked)
+        Dim sqf = Registry.ClassesRoot.CreateSubKey(".sqf")
+        sqf.SetValue("", linked)
+        sqf.SetValue("Content Type", "text/plain")
+        sqf.Close()
         Registry.ClassesRoot.CreateSubKey(".cpp").SetValue("", "cppfile")
         ' Mono names a managed process after its runtime, so a native program named poseidon
         ' stands for the running editor.
@@ -162,7 +165,8 @@ Public Class mainTests
             form.sqf.Checked = False
             form.btn_validate.PerformClick()
 
-            Assert.Null(Registry.ClassesRoot.OpenSubKey(".sqf"))
+            Assert.Null(ClassValue(".sqf"))
+            Assert.Equal("text/plain", Registry.ClassesRoot.OpenSubKey(".sqf").GetValue("Content Type"))
             Assert.Equal("cppfile", ClassValue(".cpp"))
             Assert.Contains("Terminate?", boxes)
             Assert.True(editor.WaitForExit(5000))
