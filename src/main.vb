@@ -196,10 +196,10 @@ Public Class main
         If Value = "BIStudio Script" Then
             fileType.ForeColor = System.Drawing.Color.DarkGreen
             ' The registry state overrides the designer's default check.
-            fileType.checkState() = 1
+            fileType.CheckState = CheckState.Checked
         Else
             fileType.ForeColor = System.Drawing.Color.DarkRed
-            fileType.checkState() = 0
+            fileType.CheckState = CheckState.Unchecked
         End If
 
     End Sub
@@ -211,7 +211,7 @@ Public Class main
 
         Me.stateDisp.Text = "check " + fileType.text()
 
-        If fileType.checkState() = 1 Then
+        If fileType.CheckState = CheckState.Checked Then
             Using extensionKey = My.Computer.Registry.ClassesRoot.CreateSubKey(fileType.Text)
                 extensionKey.SetValue("", "BIStudio Script", Microsoft.Win32.RegistryValueKind.String)
             End Using
