@@ -46,11 +46,10 @@ Public Class main
            "path",
             Nothing) IsNot Nothing Then
 
-            Dim Path = My.Computer.Registry.GetValue(
+            AppCurrentPath = My.Computer.Registry.GetValue(
             "HKEY_CURRENT_USER\SOFTWARE\Bohemia Interactive\Poseidon Tools",
             "path",
             "")
-            AppCurrentPath = Path
         End If
         Me.Label5.Text = AppCurrentPath
         ' The red test works because AppCurrentPath starts as "Undefined", copied from
@@ -63,11 +62,10 @@ Public Class main
            "version",
             Nothing) IsNot Nothing Then
 
-            Dim Version = My.Computer.Registry.GetValue(
+            AppCurrentVersion = My.Computer.Registry.GetValue(
             "HKEY_CURRENT_USER\SOFTWARE\Bohemia Interactive\Poseidon Tools",
             "version",
             "")
-            AppCurrentVersion = Version
         End If
         Me.Label7.Text = AppCurrentVersion
         If Me.Label7.Text = "Undefined" Then Me.Label7.ForeColor = Drawing.Color.DarkRed
